@@ -154,9 +154,9 @@ Module General
         Dim iCharWorking As Integer = sTempFileName.Length
         Dim iTotalChar As Integer
 
-        ' Scans back to the last backslash. For "C:\T\tmp1.tmp" it stops at index 4 with a count
-        ' of 9, and Remove leaves "C:\T".
-        Do Until sHold = "\" Or iCharWorking = 1
+        ' Scans back to the last directory separator. For "C:\T\tmp1.tmp" it stops at index 4 with
+        ' a count of 9, and Remove leaves "C:\T".
+        Do Until sHold = Path.DirectorySeparatorChar Or iCharWorking = 1
             iCharWorking = iCharWorking - 1
             sHold = sTempFileName.Substring(iCharWorking, 1)
             iTotalChar = iTotalChar + 1
