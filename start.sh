@@ -1,12 +1,16 @@
 #!/usr/bin/env bash
-# Builds the Logo Changer and starts it under Mono (under Xvfb where there is no display).
+# Builds the Logo Changer and its stand-ins and starts it under Mono (under Xvfb where there is no
+# display). The WMI stand-in lies beside the program and answers from SCCM_SITE_FILE, by default
+# the sample stubs/site.xml; SCCM_SITE_FILE= (empty) starts it with no site to ask.
 set -euo pipefail
 cd "$(dirname "$0")"
 if ! command -v mono >/dev/null || ! command -v xvfb-run >/dev/null; then
     apt-get update && DEBIAN_FRONTEND=noninteractive apt-get install -y mono-complete xvfb xauth
 fi
 dotnet build src/LogoChanger.vbproj
-export MONO_IOMAP=all
+dotnet build stubs/Stubs.vbproj
+cp stubs/bin/Debug/net48/Stubs.exe src/bin/Debug/net48/
+export MONO_IOMAP=all SCCM_SITE_FILE=${SCCM_SITE_FILE-$PWD/stubs/site.xml}
 if [ -n "${DISPLAY:-}" ]; then
     mono src/bin/Debug/net48/LogoChanger.exe
 else
