@@ -73,6 +73,7 @@ Public Class frmMain
         ' This is reached only when both the https and the http attempts have thrown.
         If blnConfirm = False Then
             AddLine("Unable to connect to SSRS. Logo will not be changed.", 3)
+            mbContinue = False
             Application.Exit()
         End If
 
@@ -111,6 +112,7 @@ Public Class frmMain
                 AddLine("Report Resources folder found.", 1)
             Else
                 AddLine("Report Resources folder not found. Unable to proceed.", 3)
+                mbContinue = False
                 Application.Exit()
             End If
         Catch ex As Exception
@@ -225,12 +227,16 @@ Public Class frmMain
             ' SetSRSCredentials must come first because it sets rs.Url and rs.Credentials, which
             ' the folder check and the uploads rely on.
             SetSRSCredentials()
-            CheckForResourcesFolder()
-            UploadNewFiles()
-            Me.Cursor = Cursors.Default
-            MsgBox("The logo files have been successfully updated.")
-            AddLine("Logo files have been successfully updated.", 1)
-            Application.Exit()
+            If mbContinue Then
+                CheckForResourcesFolder()
+            End If
+            If mbContinue Then
+                UploadNewFiles()
+                Me.Cursor = Cursors.Default
+                MsgBox("The logo files have been successfully updated.")
+                AddLine("Logo files have been successfully updated.", 1)
+                Application.Exit()
+            End If
         End If
 
     End Sub
@@ -239,6 +245,7 @@ Public Class frmMain
         AddLine("Reporting Services String: " & txtSRSConnect.Text, 1)
         AddLine("Report Folder: " & txtSRSFolder.Text, 1)
         AddLine("Port: " & txtPort.Text, 1)
+        mbContinue = True
         '-- Reporting Services URL is an important variable.
         If txtSRSConnect.Text = "https://" Or txtSRSConnect.Text = "" Then
             MsgBox("You must enter a Reporting Service String to upload files.")
@@ -246,6 +253,7 @@ Public Class frmMain
             Exit Sub
         Else
             gsSRSConnect = txtSRSConnect.Text & "/ReportService2005.asmx"
+            gsSRSFolder = txtSRSFolder.Text
             AddLine("gsSRSConnect: " & gsSRSConnect, 1)
         End If
 
@@ -376,7 +384,7 @@ Public Class frmMain
         Dim sFile As String
 
         '-- set the caption.
-        ofdLogoFile.Title = "Select the png file you wish to upload to be displayed on the Left."
+        ofdLogoFile.Title = "Select the png file you wish to upload to be displayed on the Right."
         ofdLogoFile.InitialDirectory = txtRight.Text
         ofdLogoFile.Filter = "png Files|*.png"
 

@@ -98,15 +98,76 @@ Public Class UploadTests
     <Theory>
     <InlineData("")>
     <InlineData("https://")>
-    Public Sub UploadWithNoAddressSendsNothingAndAsksForIt(ByVal sAddress As String)
+    Public Sub UploadWithNoAddressSendsNothingAndAsksForItThenSendsOnceItIsTyped(ByVal sAddress As String)
         Dim sCenter As String = Logo("center")
+        Dim bSentBeforeTyping As Boolean = True
 
-        Assert.Equal(1, Upload(Sub(oMain)
+        Assert.Equal(2, Upload(Sub(oMain)
                                    oMain.txtCenter.Text = sCenter
                                    oMain.txtSRSConnect.Text = sAddress
+                               End Sub,
+                               Sub(oMain)
+                                   bSentBeforeTyping = Directory.GetFiles(msResources).Length > 0
+                                   oMain.txtSRSConnect.Text = msAddress
                                End Sub))
 
-        Assert.Empty(Directory.GetFiles(msResources))
+        Assert.False(bSentBeforeTyping)
+        Assert.True(File.Exists(Path.Combine(msResources, "Report_Header_Center.png")))
+    End Sub
+
+    <Theory>
+    <InlineData(True)>
+    <InlineData(False)>
+    Public Sub UploadStopsWithNoServerOrNoReportResourcesFolder(ByVal bNoServer As Boolean)
+        Dim sCenter As String = Logo("center")
+        If bNoServer Then
+            gsReportServerURI = "https://127.0.0.1:" & FreePort() & "/ReportServer"
+        Else
+            Directory.Delete(msResources)
+        End If
+
+        Assert.Equal(0, Upload(Sub(oMain) oMain.txtCenter.Text = sCenter))
+
+        Assert.Contains(If(bNoServer, "Unable to connect to SSRS.", "Unable to proceed."), LogText())
+        Assert.DoesNotContain("Error in uploading", LogText())
+        Assert.DoesNotContain("successfully updated", LogText())
+    End Sub
+
+    <Fact>
+    Public Sub UploadUsesTheReportFolderThatTheUserTyped()
+        Dim sCenter As String = Logo("center")
+        gsSRSFolder = ""
+
+        Upload(Sub(oMain)
+                   oMain.txtCenter.Text = sCenter
+                   oMain.txtSRSFolder.Text = "ConfigMgr_PS1"
+               End Sub)
+
+        Assert.True(File.Exists(Path.Combine(msResources, "Report_Header_Center.png")))
+    End Sub
+
+    <Fact>
+    Public Sub BrowsePutsTheChosenPngIntoTheSlotThatItsDialogNames()
+        Dim sFile As String = Logo("chosen")
+        Dim sTitles As New List(Of String)
+        Dim sChosen() As String = Nothing
+
+        Run(Sub()
+                Dim oMain As New frmMain
+                oMain.Show()
+                oMain.btnBrowseLeft.PerformClick()
+                oMain.btnBrowseCenter.PerformClick()
+                oMain.btnBrowseRight.PerformClick()
+                sChosen = {oMain.txtLeft.Text, oMain.txtCenter.Text, oMain.txtRight.Text}
+            End Sub,
+            Sub(oDialog)
+                sTitles.Add(oDialog.Text)
+                oDialog.Controls.OfType(Of ComboBox)().First(Function(oBox) oBox.DropDownStyle = ComboBoxStyle.DropDown).Text = sFile
+                CType(oDialog.AcceptButton, Button).PerformClick()
+            End Sub)
+
+        Assert.Equal({sFile, sFile, sFile}, sChosen)
+        Assert.Equal({"Left.", "Center.", "Right."}, sTitles.Distinct().Select(Function(sTitle) sTitle.Split(" "c).Last()))
     End Sub
 
     <Fact>
