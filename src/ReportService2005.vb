@@ -31,7 +31,7 @@ Namespace ReportService2005
         <SoapDocumentMethod(Ns & "/CreateResource", RequestNamespace:=Ns, ResponseNamespace:=Ns, _
             Use:=SoapBindingUse.Literal, ParameterStyle:=SoapParameterStyle.Wrapped)> _
         Public Sub CreateResource(ByVal Resource As String, ByVal Parent As String, ByVal Overwrite As Boolean, _
-            <XmlElement(DataType:="base64Binary")> ByVal Contents() As Byte, ByVal MimeType As String, _
+            ByVal Contents() As Byte, ByVal MimeType As String, _
             ByVal Properties() As [Property])
             Me.Invoke("CreateResource", New Object() {Resource, Parent, Overwrite, Contents, MimeType, Properties})
         End Sub
