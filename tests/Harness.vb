@@ -25,9 +25,10 @@ Module Harness
     End Function
 
     ''' <summary>
-    ''' Runs Steps on a new UI thread while a timer there hands each modal window to Answer, which
-    ''' closes it by default, until it is gone, and returns how many windows it handed on. Its windows are disposed there, and its
-    ''' message queue, with the quit that Application.Exit posts to it, ends with the thread.
+    ''' Runs Steps on a new UI thread while a timer there hands each open modal window to Answer
+    ''' (by default, close it) on every tick until it is gone, and returns how many windows it
+    ''' handed on. The thread's windows are disposed there, and its message queue, with the quit
+    ''' that Application.Exit posts to it, ends with the thread.
     ''' </summary>
     Public Function Run(ByVal Steps As Action, Optional ByVal Answer As Action(Of Form) = Nothing) As Integer
         Dim oDialogs As New HashSet(Of Form)
