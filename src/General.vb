@@ -66,7 +66,7 @@ Module General
         sSource = Application.ExecutablePath
         iMaxSize = 2000000
 
-        swMyLogFile.WriteLine("<![LOG[" & Line & "]LOG]!><time=""" & Right("0" & Hour(Now()), 2) & ":" & Right("0" & Minute(Now()), 2) & ":" & Right("0" & Second(Now()), 2) & ".000+240"" date=""" & LogDate(Today) & """ component=""" & sComponent & """ context="""" type=""" & Type & """ thread=""" & sThread & """ file=""" & sSource & """>")
+        swMyLogFile.WriteLine("<![LOG[" & Line & "]LOG]!><time=""" & Right("0" & Hour(Now()), 2) & ":" & Right("0" & Minute(Now()), 2) & ":" & Right("0" & Second(Now()), 2) & ".000" & Format(-TimeZoneInfo.Local.GetUtcOffset(Now).TotalMinutes, "+0;-0") & """ date=""" & LogDate(Today) & """ component=""" & sComponent & """ context="""" type=""" & Type & """ thread=""" & sThread & """ file=""" & sSource & """>")
 
         swMyLogFile.Close()
 
@@ -118,7 +118,7 @@ Module General
 
     Public Sub GetLogFilePath()
         Dim SoftwareKey As String = "Software\\Microsoft\\SMS\\Client\\Configuration\\Client Properties"
-        Dim regKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(SoftwareKey, True)
+        Dim regKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(SoftwareKey, False)
 
         If Not regKey Is Nothing Then
             ' "logs\" is appended directly, so this relies on the registry value ending in a
@@ -205,12 +205,6 @@ Module General
 
         If UCase(WshNetwork.ComputerName) = UCase(server) Then
             Current = True
-
-            'Setting these for testing purposes
-            userName = "smsdomain\administrator"
-            userPassword = "password"
-
-            server = "\\smsserver"
         End If
 
         ' GatherInformation passes an empty server, which WMI treats as the local computer.
@@ -416,8 +410,8 @@ Module General
             End If
 
             ' 1433 is the SQL Server default port, so only a different port is added after a
-            ' comma.
-            If gsPort <> "1433" Then
+            ' comma. With no port found, the default is used.
+            If gsPort <> "1433" And gsPort <> "" Then
                 gsConnectionString = "Server=" & gsServer & "," & gsPort & ";Database=" & gsDB & "; Trusted_Connection=True;"
             Else
                 gsConnectionString = "Server=" & gsServer & ";Database=" & gsDB & "; Trusted_Connection=True;"

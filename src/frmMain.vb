@@ -7,8 +7,8 @@ Imports System.IO
 ''' </summary>
 Public Class frmMain
     ''' <summary>
-    ''' The mbMove flags start False. Only OrganizeFiles sets them, and UploadNewFiles sends a
-    ''' slot's image only when its flag is True.
+    ''' The mbMove flags start False. Only OrganizeFiles sets them, anew on each Upload, and
+    ''' UploadNewFiles sends a slot's image only when its flag is True.
     ''' </summary>
     Private mbMoveLeft As Boolean = False
     Private mbMoveRight As Boolean = False
@@ -117,6 +117,8 @@ Public Class frmMain
             End If
         Catch ex As Exception
             AddLine("Error handle triggered in CheckForResourcesFolder: " & ex.Message, 3)
+            mbContinue = False
+            Application.Exit()
         End Try
     End Sub
     Private Sub MoveFilesToBackup()
@@ -177,6 +179,7 @@ Public Class frmMain
             End If
         Catch ex As Exception
             AddLine("Error in uploading Center Logo: " & ex.Message, 2)
+            mbContinue = False
         End Try
 
         ' Each slot has its own Try. A failed Center upload is logged and does not stop the Left
@@ -193,6 +196,7 @@ Public Class frmMain
             End If
         Catch ex As Exception
             AddLine("Error in uploading Left Logo: " & ex.Message, 2)
+            mbContinue = False
         End Try
 
         Try
@@ -207,6 +211,7 @@ Public Class frmMain
             End If
         Catch ex As Exception
             AddLine("Error in uploading Right Logo: " & ex.Message, 2)
+            mbContinue = False
         End Try
 
     End Sub
@@ -233,8 +238,10 @@ Public Class frmMain
             If mbContinue Then
                 UploadNewFiles()
                 Me.Cursor = Cursors.Default
-                MsgBox("The logo files have been successfully updated.")
-                AddLine("Logo files have been successfully updated.", 1)
+                If mbContinue Then
+                    MsgBox("The logo files have been successfully updated.")
+                    AddLine("Logo files have been successfully updated.", 1)
+                End If
                 Application.Exit()
             End If
         End If
@@ -248,6 +255,7 @@ Public Class frmMain
         mbContinue = True
         '-- Reporting Services URL is an important variable.
         If txtSRSConnect.Text = "https://" Or txtSRSConnect.Text = "" Then
+            Me.Cursor = Cursors.Default
             MsgBox("You must enter a Reporting Service String to upload files.")
             mbContinue = False
             Exit Sub
@@ -265,15 +273,17 @@ Public Class frmMain
     Private Sub OrganizeFiles()
 
         '- Sort files for existence and file types.
+        mbMoveCenter = False
+        mbMoveLeft = False
+        mbMoveRight = False
         Try
 
             '-- Center Logo
             If txtCenter.Text <> "" Then
                 If File.Exists(txtCenter.Text) Then
                     msCenterFile = txtCenter.Text
-                    ' Only a lowercase "png" ending sets the flag. "logo.PNG" exists but is not
-                    ' uploaded.
-                    If msCenterFile.Substring(msCenterFile.Length - 3, 3) = "png" Then
+                    ' A "png" ending in any case sets the flag, so "logo.PNG" is uploaded too.
+                    If LCase(msCenterFile.Substring(msCenterFile.Length - 3, 3)) = "png" Then
                         mbMoveCenter = True
                     End If
                 Else
@@ -285,7 +295,7 @@ Public Class frmMain
             If txtLeft.Text <> "" Then
                 If File.Exists(txtLeft.Text) Then
                     msLeftFile = txtLeft.Text
-                    If msLeftFile.Substring(msLeftFile.Length - 3, 3) = "png" Then
+                    If LCase(msLeftFile.Substring(msLeftFile.Length - 3, 3)) = "png" Then
                         mbMoveLeft = True
                     End If
                 Else
@@ -297,7 +307,7 @@ Public Class frmMain
             If txtRight.Text <> "" Then
                 If File.Exists(txtRight.Text) Then
                     msRightFile = txtRight.Text
-                    If msRightFile.Substring(msRightFile.Length - 3, 3) = "png" Then
+                    If LCase(msRightFile.Substring(msRightFile.Length - 3, 3)) = "png" Then
                         mbMoveRight = True
                     End If
                 Else

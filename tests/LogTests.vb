@@ -42,8 +42,9 @@ Public Class LogTests
         AddLine("Second entry", 3)
 
         Dim sLines() As String = File.ReadAllLines(gsLogFileName)
+        Dim iBias As Integer = Math.Round((Date.UtcNow - Date.Now).TotalMinutes)
         Assert.Equal(2, sLines.Length)
-        Assert.Matches("^<!\[LOG\[Second entry\]LOG\]!><time=""\d\d:\d\d:\d\d\.000\+240"" date=""" &
+        Assert.Matches("^<!\[LOG\[Second entry\]LOG\]!><time=""\d\d:\d\d:\d\d\.000" & If(iBias < 0, "", "\+") & iBias & """ date=""" &
             Today.Month & "-" & Today.Day & "-" & Today.Year & """ component=""[^""]+"" context="""" type=""3"" thread=""0"" file=""" &
             Regex.Escape(Application.ExecutablePath) & """>$", sLines(1))
     End Sub

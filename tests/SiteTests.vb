@@ -63,10 +63,16 @@ Public Class SiteTests
 
         Assert.Equal(sExpected, gsSCCMVer)
         Assert.Equal(sExpectedPort, gsPort)
-        If sExpectedPort IsNot Nothing Then
-            Assert.Equal("Server=SQL01,4022;Database=CM_PS1; Trusted_Connection=True;", gsConnectionString)
-        End If
+        Assert.Equal("Server=SQL01" & If(sExpectedPort Is Nothing, "", ",4022") & ";Database=CM_PS1; Trusted_Connection=True;", gsConnectionString)
         Assert.Equal(sVersion Is Nothing And sSubsitesVersion Is Nothing, LogText().Contains("Unable to determine version of Configuration Manager"))
+    End Sub
+
+    <Fact>
+    Public Sub ConnectToThisComputerByNameReachesItsSite()
+        LookUp(Sub(oSite) SetValue(oSite, "Namespace", "Machine", Environment.MachineName))
+
+        Assert.IsType(Of Stubs.SWbemServices)(Connect(Environment.MachineName, "", ""))
+        Assert.Equal("PS1", gsSiteCode)
     End Sub
 
     <Theory>

@@ -45,8 +45,8 @@ Public Class UploadTests
         oListener.Stop()
     End Function
 
-    Private Shared Function Logo(ByVal sName As String) As String
-        Dim sFile As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName() & sName & ".png")
+    Private Shared Function Logo(ByVal sName As String, Optional ByVal sExtension As String = ".png") As String
+        Dim sFile As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName() & sName & sExtension)
         File.WriteAllText(sFile, "PNG bytes of " & sName)
         Return sFile
     End Function
@@ -87,8 +87,8 @@ Public Class UploadTests
     End Sub
 
     <Fact>
-    Public Sub UploadSendsOnlyTheFilledSlots()
-        Dim sCenter As String = Logo("center")
+    Public Sub UploadSendsOnlyTheFilledSlotsWhateverTheCaseOfTheirExtension()
+        Dim sCenter As String = Logo("center", ".PNG")
 
         Upload(Sub(oMain) oMain.txtCenter.Text = sCenter)
 
@@ -98,38 +98,58 @@ Public Class UploadTests
     <Theory>
     <InlineData("")>
     <InlineData("https://")>
-    Public Sub UploadWithNoAddressSendsNothingAndAsksForItThenSendsOnceItIsTyped(ByVal sAddress As String)
+    Public Sub UploadWithNoAddressSendsNothingAndAsksForItThenSendsWhatIsFilledOnceItIsTyped(ByVal sAddress As String)
         Dim sCenter As String = Logo("center")
         Dim bSentBeforeTyping As Boolean = True
+        Dim oCursorWhileTyping As Cursor = Nothing
 
         Assert.Equal(2, Upload(Sub(oMain)
                                    oMain.txtCenter.Text = sCenter
+                                   oMain.txtLeft.Text = Logo("left")
                                    oMain.txtSRSConnect.Text = sAddress
                                End Sub,
                                Sub(oMain)
                                    bSentBeforeTyping = Directory.GetFiles(msResources).Length > 0
+                                   oCursorWhileTyping = oMain.Cursor
+                                   oMain.txtLeft.Text = ""
                                    oMain.txtSRSConnect.Text = msAddress
                                End Sub))
 
         Assert.False(bSentBeforeTyping)
-        Assert.True(File.Exists(Path.Combine(msResources, "Report_Header_Center.png")))
+        Assert.Equal(Cursors.Default, oCursorWhileTyping)
+        Assert.Equal({Path.Combine(msResources, "Report_Header_Center.png")}, Directory.GetFiles(msResources))
     End Sub
 
     <Theory>
-    <InlineData(True)>
-    <InlineData(False)>
-    Public Sub UploadStopsWithNoServerOrNoReportResourcesFolder(ByVal bNoServer As Boolean)
+    <InlineData("server", "Unable to connect to SSRS.")>
+    <InlineData("Report Resources", "Unable to proceed.")>
+    <InlineData("report folder", "Error handle triggered in CheckForResourcesFolder")>
+    Public Sub UploadStopsWithNoServerOrNoReportResourcesFolderOrNoReportFolder(ByVal sMissing As String, ByVal sReason As String)
         Dim sCenter As String = Logo("center")
-        If bNoServer Then
-            gsReportServerURI = "https://127.0.0.1:" & FreePort() & "/ReportServer"
-        Else
-            Directory.Delete(msResources)
-        End If
+        Select Case sMissing
+            Case "server"
+                gsReportServerURI = "https://127.0.0.1:" & FreePort() & "/ReportServer"
+            Case "Report Resources"
+                Directory.Delete(msResources)
+            Case Else
+                gsSRSFolder = "Missing"
+        End Select
 
         Assert.Equal(0, Upload(Sub(oMain) oMain.txtCenter.Text = sCenter))
 
-        Assert.Contains(If(bNoServer, "Unable to connect to SSRS.", "Unable to proceed."), LogText())
+        Assert.Contains(sReason, LogText())
         Assert.DoesNotContain("Error in uploading", LogText())
+        Assert.DoesNotContain("successfully updated", LogText())
+    End Sub
+
+    <Fact>
+    Public Sub UploadThatTheServerRefusesIsNotReportedAsSuccess()
+        Dim sCenter As String = Logo("center")
+        Directory.CreateDirectory(Path.Combine(msResources, "Report_Header_Center.png"))
+
+        Assert.Equal(0, Upload(Sub(oMain) oMain.txtCenter.Text = sCenter))
+
+        Assert.Contains("Error in uploading Center Logo", LogText())
         Assert.DoesNotContain("successfully updated", LogText())
     End Sub
 
