@@ -93,25 +93,23 @@ Module General
     End Function
 
     Public Sub CheckLogfile(ByVal logsize As Long)
-        Dim IniFile As New FileInfo(gsLogFileName)
-        Dim IniFile2 As FileInfo
-        Dim IniFile3 As FileInfo
-        Dim sIniFileName As String = gsLogFileName
+        Dim LogFile As New FileInfo(gsLogFileName)
+        Dim BackupFile As FileInfo
+        Dim sBackupFileName As String = gsLogFileName
 
-        If IniFile.Length > logsize Then ' You can increase if you want bigger files!
+        If LogFile.Length > logsize Then ' You can increase if you want bigger files!
 
             'Strips the last character of the filename and replaces it with an underscore
-            sIniFileName = sIniFileName.Remove(sIniFileName.Length - 1) & "_"
+            sBackupFileName = sBackupFileName.Remove(sBackupFileName.Length - 1) & "_"
 
             'Creates a FileInfo object for the new backup file that deletes the old one if it exist.
-            IniFile2 = New FileInfo(sIniFileName)
+            BackupFile = New FileInfo(sBackupFileName)
             ' FileInfo.Delete does nothing when the file does not exist, so the first rollover
             ' does not fail.
-            IniFile2.Delete()
+            BackupFile.Delete()
 
-            'Creates a FileInfo object for the existing file and moves it to the backup.
-            IniFile3 = New FileInfo(gsLogFileName)
-            IniFile3.MoveTo(sIniFileName)
+            'Moves the existing file to the backup.
+            LogFile.MoveTo(sBackupFileName)
 
         End If
     End Sub
