@@ -115,7 +115,7 @@ Module General
     End Sub
 
     Public Sub GetLogFilePath()
-        Dim SoftwareKey As String = "Software\\Microsoft\\SMS\\Client\\Configuration\\Client Properties"
+        Dim SoftwareKey As String = "Software\Microsoft\SMS\Client\Configuration\Client Properties"
         Dim regKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(SoftwareKey, False)
 
         If Not regKey Is Nothing Then
@@ -199,7 +199,7 @@ Module General
 
         wbemLocator.Security_.AuthenticationLevel = 6
 
-        WshNetwork = CreateObject("WScript.NetWork")
+        WshNetwork = CreateObject("WScript.Network")
 
         If UCase(WshNetwork.ComputerName) = UCase(server) Then
             Current = True
