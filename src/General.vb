@@ -284,9 +284,7 @@ Module General
 
             ' Only the first character decides the major version. A value of "5" with a
             ' non-numeric build number, or any other first digit, leaves gsSCCMVer unchanged.
-            Dim tempversionresult As String = sVersionResult.Substring(0, 1)
-
-            Select Case tempversionresult
+            Select Case sVersionResult.Substring(0, 1)
                 Case "4"
                     gsSCCMVer = "CM07"
                     AddLine("This is CM07", 1)
